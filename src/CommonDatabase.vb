@@ -133,7 +133,7 @@ Module CommonDatabase
     ''' An empty server means "(local)". SMSLogin replaces any passed credentials with the fixed SQL
     ''' login. ConnectionTimeout is in seconds.
     ''' </summary>
-    Public Function GetCnString(ByVal server As String, ByVal database As String, Optional ByVal async As Boolean = False, Optional ByVal SQLAuth As Boolean = False, Optional ByVal SQLUsername As String = "", Optional SQLPassword As String = "", Optional ConnectionTimeout As Integer = 15, Optional SMSLogin As Boolean = False) As String
+    Public Function GetCnString(ByVal server As String, Optional ByVal database As String = "multimax", Optional ByVal async As Boolean = False, Optional ByVal SQLAuth As Boolean = False, Optional ByVal SQLUsername As String = "", Optional SQLPassword As String = "", Optional ConnectionTimeout As Integer = 15, Optional SMSLogin As Boolean = False) As String
         Dim scsb As New SqlConnectionStringBuilder
 
         If server = "" Then

@@ -732,7 +732,7 @@ Public Module ZALLEDORAddon2
 		Dim sb As New StringBuilder, index As Integer
 		Dim s1 As String, s2 As Char
 		'starting from the left, ignoring start padding
-		For x As Integer = Start_ To Binary.Length - 3 Step 5
+		For x As Integer = Start_ To Binary.Length - 4 Step 5
 			s1 = Binary.Substring(x, 4)
 			' Each digit is 4 data bits, least significant first, followed by one bit that is
 			' skipped, making groups of 5. For example, bits 1101 reversed give 1011 = 11, and
