@@ -1085,6 +1085,8 @@ Public Module ZALLEDORAddon2
 							End If
 						Next
 
+						' A last row that did not fit the previous statement still waits in sb2.
+						If sb.Length = 0 AndAlso sb2.Length > 0 Then sb.Append(SQLList.Last.Substring(0, SQLList.Last.IndexOf(" SELECT "))).Append(sb2.ToString)
 						If sb.Length Then
 							sb = sb.Remove(sb.Length - "UNION ALL".Length, "UNION ALL".Length)
 							SQLList.Add(sb.ToString)
