@@ -358,7 +358,7 @@ Module TSql
                 Return ""
             End Function, Options)
 
-        sql = Regex.Replace(sql, "^(\s*SELECT\s+)TOP\s+(\d+)\s+(.*?);?\s*$", "$1$3 LIMIT $2", Options)
+        sql = Regex.Replace(sql, "\bSELECT\s+TOP\s+(\d+)\s+([^;]*?)\s*(;|$)", "SELECT $2 LIMIT $1$3", Options)
         Do While NestedJoin.IsMatch(sql)
             sql = NestedJoin.Replace(sql, "ON ($1) AND", 1)
         Loop
