@@ -215,10 +215,9 @@ Class Session
             r.Byte()
             args.Add(New KeyValuePair(Of String, Object)(name, r.Value))
         End While
-        Dim params = args.Where(Function(a) a.Key <> "").ToDictionary(Function(a) a.Key, Function(a) a.Value)
-        If proc = "#10" Then
-            Return Execute(CStr(args(0).Value), params.Where(Function(p) p.Key <> "@stmt" AndAlso p.Key <> "@params").ToDictionary(Function(p) p.Key, Function(p) p.Value), True)
-        End If
+        ' sp_executesql's statement and declarations come first; the parameters follow them.
+        Dim params = args.Skip(If(proc = "#10", 2, 0)).ToDictionary(Function(a) a.Key, Function(a) a.Value)
+        If proc = "#10" Then Return Execute(CStr(args(0).Value), params, True)
         If Not Procedures.ContainsKey(proc) Then
             Dim t As New Tokens
             t.Error(2812, "Could not find stored procedure '" & proc & "'.")
