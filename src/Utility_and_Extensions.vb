@@ -94,7 +94,7 @@ Public Class AppSettings
         Common.RegKeyToHashTable(RegSettings, RegHive, "Software\" & CompanyName & "\" & AppName, Common.RegKeyToHashTableMode.RegSave)
 
     End Sub
-    Public Sub SaveLoadFormSettings(ByRef refControls As Form.ControlCollection, Optional mode As String = "save", Optional savedropdowns As Boolean = False)
+    Public Sub SaveLoadFormSettings(ByRef refControls As Control.ControlCollection, Optional mode As String = "save", Optional savedropdowns As Boolean = False)
 
         For Each Control As Control In refControls
             If Control.Tag = "save" Then

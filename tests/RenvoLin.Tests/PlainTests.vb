@@ -51,23 +51,13 @@ Public Class PlainTests
         Assert.Equal("1", r("a"))
     End Sub
 
-    ''' <summary>
-    ''' A form's controls as SaveLoadFormSettings takes them: Mono's Form.ControlCollection holds
-    ''' only forms, so this one enumerates its own list.
-    ''' </summary>
-    Private Class FormControls
-        Inherits Form.ControlCollection
-        Public ReadOnly Tagged As New Dictionary(Of String, Control) From {
-            {"t", New TextBox With {.Name = "t", .Tag = "save"}},
-            {"c", New CheckBox With {.Name = "c", .Tag = "save"}},
-            {"skip", New TextBox With {.Name = "skip"}}}
-        Public Sub New()
-            MyBase.New(New Form)
-        End Sub
-        Public Overrides Function GetEnumerator() As IEnumerator
-            Return Tagged.Values.GetEnumerator
-        End Function
-    End Class
+    ' A form with a TextBox, a CheckBox and a NumericUpDown tagged "save", and an untagged TextBox.
+    Private Function SettingsForm() As Form
+        Dim f As New Form
+        f.Controls.AddRange({New TextBox With {.Name = "t", .Tag = "save"}, New CheckBox With {.Name = "c", .Tag = "save"},
+                             New NumericUpDown With {.Name = "n", .Tag = "save", .Maximum = 9999}, New TextBox With {.Name = "skip"}})
+        Return f
+    End Function
 
     <Fact>
     Public Sub AppSettingsRoundTripThroughTheRegistry()
@@ -87,17 +77,19 @@ Public Class PlainTests
         Assert.False(only.HasSetting("host"))
         Assert.Equal({"a", "b"}, CType(only("names"), List(Of String)))
 
-        Dim form As New FormControls, loaded As New FormControls
-        form.Tagged("t").Text = "typed"
-        CType(form.Tagged("c"), CheckBox).Checked = True
-        form.Tagged("skip").Text = "not saved"
-        s.SaveLoadFormSettings(form)
+        Dim form = SettingsForm(), loaded = SettingsForm()
+        form.Controls("t").Text = "orchard-db"
+        CType(form.Controls("c"), CheckBox).Checked = True
+        CType(form.Controls("n"), NumericUpDown).Value = 1444
+        form.Controls("skip").Text = "not saved"
+        s.SaveLoadFormSettings(form.Controls)
         Dim l As New AppSettings(app, "RenvoLin Tests", RegistryHive.CurrentUser)
         l.Read()
-        l.SaveLoadFormSettings(loaded, "load")
-        Assert.Equal("typed", loaded.Tagged("t").Text)
-        Assert.True(CType(loaded.Tagged("c"), CheckBox).Checked)
-        Assert.Equal("", loaded.Tagged("skip").Text)
+        l.SaveLoadFormSettings(loaded.Controls, "load")
+        Assert.Equal("orchard-db", loaded.Controls("t").Text)
+        Assert.True(CType(loaded.Controls("c"), CheckBox).Checked)
+        Assert.Equal(1444D, CType(loaded.Controls("n"), NumericUpDown).Value)
+        Assert.Equal("", loaded.Controls("skip").Text)
         Assert.False(l.HasSetting("skip"))
     End Sub
 
