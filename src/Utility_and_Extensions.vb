@@ -30,6 +30,7 @@ Public Class AppSettings
             Else
                 If SetDefault = True Then
                     localAppSettings(Setting) = DefaultValue
+                    If SaveNow = True Then Save()
                 End If
                 Return DefaultValue
             End If
@@ -148,6 +149,7 @@ Public Class AppSettings
                             If savedropdowns = True Then
                                 ' Replace the cbo's contents with the saved items.
                                 If cCombo.DropDownStyle = ComboBoxStyle.DropDown And localAppSettings.ContainsKey(cCombo.Name & ".Items") Then
+                                    cCombo.Items.Clear()
                                     cCombo.Items.AddRange(DirectCast(localAppSettings(cCombo.Name & ".Items"), Object()))
                                 End If
                             End If
@@ -196,7 +198,7 @@ Public Class RecursiveFileList
 
 
     Public ReturnFiles As ArrayList
-    Public Sub New(Optional dir As String = "", Optional pattern As String = "")
+    Public Sub New(Optional dir As String = "", Optional pattern As String = "*")
         ReturnFiles = New ArrayList
         If dir <> "" Then
             ' Process the list of files found in the directory.
@@ -391,6 +393,7 @@ Module Pickler
                 fs = New IO.FileStream(pickle, IO.FileMode.Open, IO.FileAccess.Read, IO.FileShare.ReadWrite)
                 ' Create the formatter
                 Dim bf As New BinaryFormatter
+                bf.Binder = New PickleBinder
                 ' Use the formatter to get the object from the serialization
                 Dim ret = bf.Deserialize(fs)
                 ' Close the file
@@ -465,6 +468,27 @@ Module Pickler
     End Function
 
 End Module
+''' <summary>
+''' Lets PickleFromFile make only plain data: value types, strings, arrays and the framework's
+''' collections of them, and types from outside the framework (the caller's own). Any other
+''' framework type, such as one whose deserialization runs code, is refused.
+''' </summary>
+Friend Class PickleBinder
+    Inherits SerializationBinder
+
+    Public Overrides Function BindToType(assemblyName As String, typeName As String) As Type
+        Dim t = Reflection.Assembly.Load(assemblyName).GetType(typeName, True)
+        If Not Allowed(t) Then Throw New SerializationException("Type not allowed: " & typeName)
+        Return t
+    End Function
+
+    Private Shared Function Allowed(t As Type) As Boolean
+        If t.IsArray Then Return Allowed(t.GetElementType)
+        If t.IsGenericType AndAlso Not t.GetGenericArguments.All(AddressOf Allowed) Then Return False
+        Return t.IsValueType OrElse t Is GetType(String) OrElse t.Namespace = "System.Collections" OrElse t.Namespace = "System.Collections.Generic" OrElse
+            Not (t.Assembly.GlobalAssemblyCache OrElse t.Assembly Is GetType(Object).Assembly)
+    End Function
+End Class
 <System.Serializable(), System.Xml.Serialization.XmlRoot("Dictionary")> _
 Public Class SerializableDictionary(Of TKey, TValue)
     Inherits Dictionary(Of TKey, TValue)
@@ -581,8 +605,8 @@ Module FingerprintHelper
                 Array.Copy(Common.EncodeNumber(NewSize, 2, True), 0, Bytes, 8, 2)
                 index += t.Length
             Else
-                t(HeaderSize + 1) = (Count << 4)
                 Array.Copy(t, HeaderSize, Bytes, index, t.Length - HeaderSize)
+                Bytes(index + 1) = (Count << 4)
                 index += (t.Length - HeaderSize)
             End If
             Count += 1

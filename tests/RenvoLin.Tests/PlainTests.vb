@@ -198,6 +198,8 @@ Public Class PlainTests
         Dim pickle = Path.Combine(Temp, "p.bin")
         PickleToFile(New List(Of Integer) From {1, 2}, pickle)
         Assert.Equal({1, 2}, CType(PickleFromFile(pickle), List(Of Integer)))
+        PickleToFile(New Version(1, 2), pickle)
+        Assert.StartsWith("Pickle error.", Assert.Throws(Of Exception)(Function() PickleFromFile(pickle)).Message)
         Assert.Equal("none", PickleFromFile(Path.Combine(Temp, "missing"), "none"))
 
         Dim xml = Path.Combine(Temp, "p.xml")
@@ -225,6 +227,7 @@ Public Class PlainTests
         File.WriteAllText(Path.Combine(nested, "c.log"), "")
         Dim found = New RecursiveFileList(Path.Combine(Temp, "tree"), "*.txt").ReturnFiles
         Assert.Equal({"a.txt", "b.txt"}, found.Cast(Of String).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
+        Assert.Equal(3, New RecursiveFileList(Path.Combine(Temp, "tree")).ReturnFiles.Count)
     End Sub
 
     <Fact>
