@@ -10,6 +10,7 @@ Public Class LogMaintainerClass
     Public LogsPath As String
     Public StopIt As Boolean
     Public LogQueues As New Dictionary(Of String, List(Of String))
+    Private ReadOnly FlushLock As New Object
 
     Sub New()
         LogsPath = IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Galdero Tech\" & My.Application.Info.ProductName & "\Logs")
@@ -34,8 +35,8 @@ Public Class LogMaintainerClass
     End Sub
 
     Sub Log(s As String, Optional Filename As String = "Default")
-        If Not LogQueues.ContainsKey(Filename) Then LogQueues(Filename) = New List(Of String)
         SyncLock LogQueues
+            If Not LogQueues.ContainsKey(Filename) Then LogQueues(Filename) = New List(Of String)
             LogQueues(Filename).Add(s)
         End SyncLock
     End Sub
@@ -85,6 +86,8 @@ Public Class LogMaintainerClass
 
     Public Sub Flush()
         Dim filesToWrite As New Dictionary(Of String, System.Text.StringBuilder)
+        ' One flush at a time, so the background flush and StopWorker's never open a file together.
+        SyncLock FlushLock
         Try
             ' The lock is held only while the queues are copied. Disk writes happen outside it, so
             ' Log callers don't wait on I/O.
@@ -119,6 +122,7 @@ Public Class LogMaintainerClass
         Catch ex As Exception
             Debug.WriteLine("Can't save log. " & ex.Message)
         End Try
+        End SyncLock
     End Sub
 
 End Class

@@ -115,6 +115,15 @@ Public Class PlainTests
         Assert.Equal({"named.log", Now.ToString("yyyy-MM-dd") & ".log"}.OrderBy(Function(f) f),
                      Directory.GetFiles(logs).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
         Assert.Contains("late", File.ReadAllText(Path.Combine(logs, "named.log")))
+
+        ' Lines logged from several threads to new files while flushes run are all written.
+        Dim busy As New LogMaintainerClass With {.LogsPath = Path.Combine(Temp, "busy")}
+        Threading.Tasks.Parallel.For(0, 4000, Sub(i)
+                                                  busy.Log("line", "f" & i)
+                                                  If i Mod 100 = 0 Then busy.Flush()
+                                              End Sub)
+        busy.Flush()
+        Assert.Equal(4000, Directory.GetFiles(busy.LogsPath).Sum(Function(f) File.ReadAllLines(f).Length))
     End Sub
 
     <Fact>
