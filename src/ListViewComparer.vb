@@ -45,7 +45,7 @@ Friend Class ListViewComparer
             ' Both values must pass for the numeric path. Empty cells are not numeric, so a row
             ' with an empty cell falls back to text comparison.
             If IsNumeric(str_x) And IsNumeric(str_y) Then
-                Return Val(str_x).CompareTo(Val(str_y))
+                Return CDbl(str_x).CompareTo(CDbl(str_y))
             ElseIf IsDate(str_x) And IsDate(str_y) Then
                 Return Date.Parse(str_x).CompareTo(Date.Parse(str_y))
             Else
@@ -54,7 +54,7 @@ Friend Class ListViewComparer
         Else
             ' For descending order the same three tests are used, with the operands swapped.
             If IsNumeric(str_x) And IsNumeric(str_y) Then
-                Return Val(str_y).CompareTo(Val(str_x))
+                Return CDbl(str_y).CompareTo(CDbl(str_x))
             ElseIf IsDate(str_x) And IsDate(str_y) Then
                 Return Date.Parse(str_y).CompareTo(Date.Parse(str_x))
             Else

@@ -147,6 +147,13 @@ Public Class PlainTests
         Assert.Equal({"2024-10-01", "2024-02-01"}, SortColumn(SortOrder.Descending, "2024-02-01", "2024-10-01"))
         Assert.Equal({"apple", "pear"}, SortColumn(SortOrder.Ascending, "pear", "apple"))
         Assert.Equal({"pear", "apple"}, SortColumn(SortOrder.Descending, "apple", "pear"))
+        Dim culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Assert.Equal({"20", "1,500"}, SortColumn(SortOrder.Ascending, "1,500", "20"))
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
