@@ -419,6 +419,8 @@ Public Module ZALLEDORAddon2
 			If Rdr.Read = True Then
 				m = New MemoryStream(CType(Rdr("Face"), Byte()))
 				Dim i As Image = Image.FromStream(m)
+				' The image reads from its stream for as long as it lives, so it is not closed here.
+				m = Nothing
 				Return i
 			End If
 
@@ -687,8 +689,8 @@ Public Module ZALLEDORAddon2
 			sBinary = sb.ToString
 
 			'try the decode forwards
-			For index As Integer = 0 To 3
-				' Bit offsets 0 to 3 cover start padding of any length modulo 5 from the left. An
+			For index As Integer = 0 To 4
+				' Bit offsets 0 to 4 cover start padding of any length modulo 5 from the left. An
 				' exception for an offset just moves on to the next one.
 				Try
 					DecodedForward = MagstripeDecodeForward(sBinary, index)
@@ -800,28 +802,29 @@ Public Module ZALLEDORAddon2
 		'=====================
 
 		Try
-			Dim Cn As New SqlConnection(GetCnString(params.ZALLEDORServer, "multimaximport", , , , , 120))
-			Cn.Open()
-			Dim Cmd As New SqlCommand("", Cn)
+			Using Cn As New SqlConnection(GetCnString(params.ZALLEDORServer, "multimaximport", , , , , 120))
+				Cn.Open()
+				Dim Cmd As New SqlCommand("", Cn)
 
-			' A non-alarm event is always written black with priority 80. The date uses the
-			' current culture's ToString form.
-			Cmd.CommandText = "insert into TxnImportTable " & _
-							  "(TxnDateTime, WhatField, WhereField, FirstName, LastName, TimeZone, AlarmColour, AlarmPriority, Alarm) " & _
-							  "values " & _
-							  "('" & EscapeSQL(params.When.ToString) & "'" & _
-							  ", '" & EscapeSQL(params.What) & "'" & _
-							  ", '" & EscapeSQL(params.Where) & "'" & _
-							  ", '" & EscapeSQL(params.FirstName) & "'" & _
-							  ", '" & EscapeSQL(params.LastName) & "'" & _
-							  ", ''" & _
-							  ", " & If(params.Alarm, Common.ColorToBGR(params.AlarmColor), Common.ColorToBGR(Color.Black)) & _
-							  ", " & If(params.Alarm, params.AlarmPriority, 80) & _
-							  ", " & Math.Abs(CInt(params.Alarm)) & _
-							  ")"
-			Cmd.ExecuteNonQuery()
+				' A non-alarm event is always written black with priority 80. The date uses the
+				' current culture's ToString form.
+				Cmd.CommandText = "insert into TxnImportTable " & _
+								  "(TxnDateTime, WhatField, WhereField, FirstName, LastName, TimeZone, AlarmColour, AlarmPriority, Alarm) " & _
+								  "values " & _
+								  "('" & EscapeSQL(params.When.ToString) & "'" & _
+								  ", '" & EscapeSQL(params.What) & "'" & _
+								  ", '" & EscapeSQL(params.Where) & "'" & _
+								  ", '" & EscapeSQL(params.FirstName) & "'" & _
+								  ", '" & EscapeSQL(params.LastName) & "'" & _
+								  ", ''" & _
+								  ", " & If(params.Alarm, Common.ColorToBGR(params.AlarmColor), Common.ColorToBGR(Color.Black)) & _
+								  ", " & If(params.Alarm, params.AlarmPriority, 80) & _
+								  ", " & Math.Abs(CInt(params.Alarm)) & _
+								  ")"
+				Cmd.ExecuteNonQuery()
 
-			Cn.Close()
+				Cn.Close()
+			End Using
 
 		Catch ex As Exception
 			Debug.WriteLine("ERROR: LogZALLEDORThread: " & ex.Message)
@@ -1321,7 +1324,7 @@ Public Module ZALLEDORAddon2
 				End If
 			Else
 				' An empty name list means no access code can cover the reader.
-				If LogicalAccessCodeNames.Count = 0 Then Return ResponseMnemonics.At_Wrong_Door
+				If LogicalAccessCodeNames.Count = 0 Then Cn.Close() : Return ResponseMnemonics.At_Wrong_Door
 				Cmd.CommandText = LogicalSQL
 				Dim EscapedNames As New List(Of String)
 				For Each AccessCodeName As String In LogicalAccessCodeNames

@@ -322,6 +322,7 @@ Public Class PlainTests
     Public Sub MagstripeDecodesForwardAndReverseReads()
         Assert.Equal({"123", "4567"}, MagstripeDecodeFields(Stripe(";000123004567?", 0)))
         Assert.Equal("000123004567", MagstripeDecode(Stripe(";000123004567?", 2)))
+        Assert.Equal("000123004567", MagstripeDecode(Stripe(";000123004567?", 4)))
         Assert.Equal("000123004567", MagstripeDecode(Stripe(";000123004567?", 3, True)))
         Assert.Equal({"0", "0"}, MagstripeDecodeFields({CByte(0), CByte(0)}))
     End Sub
