@@ -99,7 +99,13 @@ Module CommonDatabase
                 rdr.GetValues(vals)
 
                 For i = 0 To vals.Length - 1
-                    If Not TypeOf vals(i) Is DBNull Then
+                    ' CStr takes no byte array, nor a value that is not IConvertible (a Guid or a
+                    ' TimeSpan): bytes are written as hex, such a value as its ToString text.
+                    If TypeOf vals(i) Is Byte() Then
+                        sb.AppendLine(GetHexString(vals(i), -1, False))
+                    ElseIf Not TypeOf vals(i) Is IConvertible Then
+                        sb.AppendLine(vals(i).ToString)
+                    ElseIf Not TypeOf vals(i) Is DBNull Then
                         sb.AppendLine(CStr(vals(i)))
                     End If
                 Next i
@@ -114,6 +120,7 @@ Module CommonDatabase
             Return SqlCheckSum
 
         Catch Ex As Exception
+            cn.Close()
             Return ""
         End Try
     End Function
@@ -164,8 +171,8 @@ Module CommonDatabase
 
     ''' <summary>
     ''' Builds a CREATE TABLE script from column metadata only. Only varchar and nvarchar get a
-    ''' length. For a table t with one int column Id, the result is "CREATE TABLE t (", then a tab
-    ''' and "Id int", then ")".
+    ''' length, "max" for the max types. For a table t with one int column Id, the result is
+    ''' "CREATE TABLE t (", then a tab and "Id int", then ")".
     ''' </summary>
     Public Function GetCreateTableSQL(server As String, database As String, table As String) As String
 
@@ -176,11 +183,13 @@ Module CommonDatabase
         Dim dataReader As SqlDataReader
         Dim cmd As New SqlCommand("Select * From " & table, cn)
 
-        ' SchemaOnly returns column metadata without reading any rows.
-        dataReader = cmd.ExecuteReader(CommandBehavior.SchemaOnly)
-        schemaTable = dataReader.GetSchemaTable
-
-        cn.Close()
+        Try
+            ' SchemaOnly returns column metadata without reading any rows.
+            dataReader = cmd.ExecuteReader(CommandBehavior.SchemaOnly)
+            schemaTable = dataReader.GetSchemaTable
+        Finally
+            cn.Close()
+        End Try
         dataReader.Close()
 
         Dim row As DataRow
@@ -190,7 +199,7 @@ Module CommonDatabase
         For Each row In schemaTable.Rows
             Dim colDataType As String = CStr(row("DataTypeName"))
             If colDataType = "nvarchar" OrElse colDataType = "varchar" Then
-                colDataType += "(" & row("ColumnSize") & ")"
+                colDataType += "(" & If(CInt(row("ColumnSize")) = Integer.MaxValue, "max", row("ColumnSize")) & ")"
             End If
 
             Dim colNull As String

@@ -358,6 +358,8 @@ Module TSql
                 Return ""
             End Function, Options)
 
+        ' A max type is declared with no length, which Column.Declare reads as max.
+        sql = Regex.Replace(sql, "\b(n?varchar|varbinary)\s*\(\s*max\s*\)", "$1", Options)
         sql = Regex.Replace(sql, "\bSELECT\s+TOP\s+(\d+)\s+([^;]*?)\s*(;|$)", "SELECT $2 LIMIT $1$3", Options)
         Do While NestedJoin.IsMatch(sql)
             sql = NestedJoin.Replace(sql, "ON ($1) AND", 1)

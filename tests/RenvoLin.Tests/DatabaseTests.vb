@@ -56,6 +56,13 @@ Public Class DatabaseTests
 
         Assert.Equal("CREATE TABLE ReaderTable (" & vbCrLf & vbTab & "ReaderID int," & vbCrLf & vbTab & "ReaderName nvarchar(40)," & vbCrLf & vbTab & "CompanyID int" & vbCrLf & ")",
                      GetCreateTableSQL(Server, "multimax", "ReaderTable"))
+        Multimax("create table Blobs (Id uniqueidentifier NULL, Data varbinary(4) NULL, Note nvarchar(max) NULL)",
+                 "insert into Blobs values ('0f8fad5b-d9cb-469f-a165-70867728950e', X'0A0B', 'n')")
+        lines = String.Concat({"0f8fad5b-d9cb-469f-a165-70867728950e", "0A0B", "n"}.Select(Function(s) s & Environment.NewLine))
+        expected = BitConverter.ToString(New SHA1CryptoServiceProvider().ComputeHash(Text.Encoding.ASCII.GetBytes(lines))).Replace("-", "")
+        Assert.Equal(expected, GetTableChecksum(Server, "multimax", "select * from Blobs"))
+        Assert.EndsWith(vbTab & "Note nvarchar(max)" & vbCrLf & ")", GetCreateTableSQL(Server, "multimax", "Blobs"))
+        Multimax("drop table Blobs")
         Using cn As New SqlConnection(GetCnString(Server)), cmd As New SqlCommand("select CompanyName, CompanyID from CompanyTable", cn)
             cn.Open()
             Using rdr = cmd.ExecuteReader()
