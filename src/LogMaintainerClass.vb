@@ -88,40 +88,40 @@ Public Class LogMaintainerClass
         Dim filesToWrite As New Dictionary(Of String, System.Text.StringBuilder)
         ' One flush at a time, so the background flush and StopWorker's never open a file together.
         SyncLock FlushLock
-        Try
-            ' The lock is held only while the queues are copied. Disk writes happen outside it, so
-            ' Log callers don't wait on I/O.
-            SyncLock LogQueues
-                If LogQueues.Count > 0 Then
-                    For Each kvp In LogQueues
-                        filesToWrite(kvp.Key) = New System.Text.StringBuilder
-                        For Each s In kvp.Value
-                            filesToWrite(kvp.Key).AppendLine(s)
+            Try
+                ' The lock is held only while the queues are copied. Disk writes happen outside it,
+                ' so Log callers don't wait on I/O.
+                SyncLock LogQueues
+                    If LogQueues.Count > 0 Then
+                        For Each kvp In LogQueues
+                            filesToWrite(kvp.Key) = New System.Text.StringBuilder
+                            For Each s In kvp.Value
+                                filesToWrite(kvp.Key).AppendLine(s)
+                            Next
+                            ' The key stays in the dictionary, so an empty queue still opens its
+                            ' file and appends nothing.
+                            kvp.Value.Clear()
                         Next
-                        ' The key stays in the dictionary, so an empty queue still opens its file
-                        ' and appends nothing.
-                        kvp.Value.Clear()
+                    End If
+                End SyncLock
+                If filesToWrite.Count > 0 Then
+                    If Not IO.Directory.Exists(LogsPath) Then IO.Directory.CreateDirectory(LogsPath)
+                    For Each kvp In filesToWrite
+                        Dim fname As String
+                        ' "Default" goes to a daily file named yyyy-MM-dd.log. Any other key is
+                        ' used directly as the file name.
+                        If kvp.Key = "Default" Then fname = Now.ToString("yyyy-MM-dd") Else fname = kvp.Key
+                        ' FileShare.Read lets others read the log while it is being appended.
+                        Using fs = New IO.FileStream(IO.Path.Combine(LogsPath, fname & ".log"), IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read)
+                            Using s = New IO.StreamWriter(fs)
+                                s.Write(kvp.Value.ToString)
+                            End Using
+                        End Using
                     Next
                 End If
-            End SyncLock
-            If filesToWrite.Count > 0 Then
-                If Not IO.Directory.Exists(LogsPath) Then IO.Directory.CreateDirectory(LogsPath)
-                For Each kvp In filesToWrite
-                    Dim fname As String
-                    ' "Default" goes to a daily file named yyyy-MM-dd.log. Any other key is used
-                    ' directly as the file name.
-                    If kvp.Key = "Default" Then fname = Now.ToString("yyyy-MM-dd") Else fname = kvp.Key
-                    ' FileShare.Read lets others read the log while it is being appended.
-                    Using fs = New IO.FileStream(IO.Path.Combine(LogsPath, fname & ".log"), IO.FileMode.Append, IO.FileAccess.Write, IO.FileShare.Read)
-                        Using s = New IO.StreamWriter(fs)
-                            s.Write(kvp.Value.ToString)
-                        End Using
-                    End Using
-                Next
-            End If
-        Catch ex As Exception
-            Debug.WriteLine("Can't save log. " & ex.Message)
-        End Try
+            Catch ex As Exception
+                Debug.WriteLine("Can't save log. " & ex.Message)
+            End Try
         End SyncLock
     End Sub
 
