@@ -2,7 +2,7 @@ Imports System.Data.SqlClient
 Imports System.Drawing.Imaging
 Imports System.Security.Cryptography
 
-' Group B of the jobs, through the SQL Server stand-in in stubs/SqlServer.
+' Tests of the database helpers, through the SQL Server stand-in in stubs/SqlServer.
 <Collection("SqlServer")>
 Public Class DatabaseTests
 

@@ -1,6 +1,6 @@
 Imports System.Reflection
 
-' Group C of the jobs, through the kernel32 stand-in in stubs/kernel32.
+' Tests of the INI and processor helpers, through the kernel32 stand-in in stubs/kernel32.
 Public Class Kernel32Tests
 
     <Fact>

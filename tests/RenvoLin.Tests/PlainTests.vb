@@ -4,7 +4,7 @@ Imports System.Xml
 Imports System.Xml.Serialization
 Imports Microsoft.Win32
 
-' Group A of the jobs: no database, no Windows DLL.
+' Tests of the helpers that need no database and no Windows DLL.
 Public Class PlainTests
 
     Private ReadOnly Temp As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "renvolin-" & Guid.NewGuid.ToString("N"))).FullName
