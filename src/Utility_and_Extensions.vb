@@ -23,7 +23,7 @@ Public Class AppSettings
             Return localAppSettings.ContainsKey(Setting)
         End Get
     End Property
-    Public Default ReadOnly Property w(Setting As Object, Optional DefaultValue As Object = Nothing, Optional SetDefault As Boolean = False, Optional SaveNow As Boolean = False)
+    Public Default ReadOnly Property Item(Setting As Object, Optional DefaultValue As Object = Nothing, Optional SetDefault As Boolean = False, Optional SaveNow As Boolean = False)
         Get
             If HasSetting(Setting) = True Then
                 Return localAppSettings(Setting)
