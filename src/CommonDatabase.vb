@@ -85,7 +85,6 @@ Module CommonDatabase
         Dim rdr As SqlDataReader
         Dim SHA1Prov = New System.Security.Cryptography.SHA1CryptoServiceProvider
         Dim SqlCheckSumBytes() As Byte
-        Dim SqlCheckSum As String
         Dim sb As New Text.StringBuilder
 
         Try
@@ -116,8 +115,7 @@ Module CommonDatabase
             ' ASCII encoding turns non-ASCII characters into '?', so text differing only in those
             ' characters hashes the same.
             SqlCheckSumBytes = SHA1Prov.ComputeHash(Encoding.ASCII.GetBytes(sb.ToString))
-            SqlCheckSum = GetHexString(SqlCheckSumBytes, -1, False)
-            Return SqlCheckSum
+            Return GetHexString(SqlCheckSumBytes, -1, False)
 
         Catch Ex As Exception
             cn.Close()
@@ -305,7 +303,7 @@ Module CommonDatabase
             Return servers
         Else
             ' When no servers are found, an empty array is returned rather than Nothing.
-            Return CType(Array.CreateInstance(GetType(String), 0), String())
+            Return New String() {}
         End If
 
     End Function
