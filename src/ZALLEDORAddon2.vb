@@ -375,8 +375,8 @@ Public Module ZALLEDORAddon2
 			' The caller owns cn. It is opened here if needed and left open.
 			If cn.State <> ConnectionState.Open Then cn.Open()
 
-			Dim Cmd As New SqlCommand  'faces are stored in CardImage table, not CardHolderImage table.
-			Cmd = New SqlCommand("select ImageFile from CardImageTable where cardid = " & cardid, cn)
+			'faces are stored in CardImage table, not CardHolderImage table.
+			Dim Cmd As New SqlCommand("select ImageFile from CardImageTable where cardid = " & cardid, cn)
 			Rdr = Cmd.ExecuteReader
 
 			' A missing row or any error returns False.
@@ -410,8 +410,7 @@ Public Module ZALLEDORAddon2
 
 		Try
 			If cn.State <> ConnectionState.Open Then cn.Open()
-			Dim Cmd As New SqlCommand
-			Cmd = New SqlCommand("select Face from CardHolderFaceTable where cardid = " & cardid, cn)
+			Dim Cmd As New SqlCommand("select Face from CardHolderFaceTable where cardid = " & cardid, cn)
 
 			Rdr = Cmd.ExecuteReader
 
@@ -954,10 +953,10 @@ Public Module ZALLEDORAddon2
 		Public Queue As List(Of LogZALLEDORStruct)
 	End Class
 
-	Public Sub LogZALLEDORBatchThread(ByVal LogZALLEDORBatchThreadClass As LogZALLEDORBatchThreadClass)
-		If LogZALLEDORBatchThreadClass.Queue Is Nothing Then LogZALLEDORBatchThreadClass.Queue = LogZALLEDORBatchQueue
-		SyncLock LogZALLEDORBatchThreadClass.Queue
-			LogZALLEDORBatchThreadClass.Queue.Add(LogZALLEDORBatchThreadClass.LogZALLEDORStructItem)
+	Public Sub LogZALLEDORBatchThread(ByVal item As LogZALLEDORBatchThreadClass)
+		If item.Queue Is Nothing Then item.Queue = LogZALLEDORBatchQueue
+		SyncLock item.Queue
+			item.Queue.Add(item.LogZALLEDORStructItem)
 		End SyncLock
 	End Sub
 
@@ -1167,7 +1166,7 @@ Public Module ZALLEDORAddon2
 			' exception it is left unchanged.
 			AlarmCategories = ZALLEDORAlarmCategories
 
-		Catch ex As exception
+		Catch ex As Exception
 
 		Finally
 			Cn.Close()
@@ -1467,7 +1466,7 @@ Public Module ZALLEDORAddon2
 
 	Public Sub GetSymmetryPreferences(ByVal Server As String)
 
-		Using CN As New SqlConnection(GetCnstring(Server))
+		Using CN As New SqlConnection(GetCnString(Server))
 
 			Using CMD As New SqlCommand("select VisitorMaximumNoOfDaysEnabled, VisitorMaximumNoOfDays, AdvanceRetardCheck, ShowMultipleCards from PreferencesTable", CN)
 				CN.Open()
